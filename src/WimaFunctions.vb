@@ -33,11 +33,11 @@ Module WimaFunctions
         ret = False
         WriteOk = Wimadll.ReadImaFile(ImaPtr, New System.IntPtr(0), ImageFiles, ret, 0)
         nb = Wimadll.GetNbEntryCurDir(ImaPtr)
-        Wimadll.WriteFloppy(ImaPtr, hwinParent, 0, 2, 2, 2, 0)
+        Resultat = Wimadll.WriteFloppy(ImaPtr, hwinParent, 0, 2, 2, 2, 0)
 
 
 
-        ' Resultat is never changed, so this always returns False, whatever the write did.
+        ' Resultat is what WriteFloppy returned.
         WriteImageToFloppy = Resultat
     End Function
 
