@@ -46,8 +46,8 @@ Module Wimadll
 
     Function InjectFile(Hima As IntPtr, Source As String, Attrib As Integer, Flag As Boolean, Name As String) As Boolean
         If Not File.Exists(Source) Then Return False
-        Using Fat As New FatFileSystem(Img(Hima)), Target = Fat.OpenFile(Name, FileMode.Create)
-            File.OpenRead(Source).CopyTo(Target)
+        Using Fat As New FatFileSystem(Img(Hima)), Target = Fat.OpenFile(Name, FileMode.Create), Input = File.OpenRead(Source)
+            Input.CopyTo(Target)
         End Using
         Return True
     End Function
