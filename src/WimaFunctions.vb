@@ -4,8 +4,7 @@ Module WimaFunctions
     Private Declare Function GetDesktopWindow Lib "user32" () As IntPtr
 
     ''' <summary>
-    ''' Loads ImageFiles into a native image and writes it to the floppy. The native image is not
-    ''' freed here.
+    ''' Loads ImageFiles into a native image and writes it to the floppy.
     ''' </summary>
     Function WriteImageToFloppy(ByRef ImageFiles As String, ByRef SeeWindowsProgess As Boolean) As Object
         Dim ret As Boolean
@@ -28,16 +27,17 @@ Module WimaFunctions
         If FileExist(ImageFiles) = False Then
 
             MsgBox("The file " + ImageFiles + " do not exist!")
+            Return Resultat
         End If
         ImaPtr = Wimadll.CreateMemFatHima
         ret = False
         WriteOk = Wimadll.ReadImaFile(ImaPtr, New System.IntPtr(0), ImageFiles, ret, 0)
         nb = Wimadll.GetNbEntryCurDir(ImaPtr)
-        Resultat = Wimadll.WriteFloppy(ImaPtr, hwinParent, 0, 2, 2, 2, 0)
+        If WriteOk Then Resultat = Wimadll.WriteFloppy(ImaPtr, hwinParent, 0, 2, 2, 2, 0)
 
 
 
-        ' Resultat is what WriteFloppy returned.
+        Wimadll.DeleteIma((ImaPtr))
         WriteImageToFloppy = Resultat
     End Function
 
@@ -108,7 +108,7 @@ Module WimaFunctions
         FileExist = True
 
 
-        ' Only error 53, file not found, sets False. Any other open error still reports True.
+        ' File or path not found sets False. Any other open error still reports True.
         On Error GoTo ErrHandler
 
         FileOpen(FileNumber, File, OpenMode.Input)
@@ -121,7 +121,7 @@ Module WimaFunctions
 
 ErrHandler:
         Select Case Err.Number
-            Case 53
+            Case 53, 76
                 '  done because the Filesearched for
                 '  didn't exist
                 FileExist = False

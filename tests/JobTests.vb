@@ -59,6 +59,7 @@ Public Class JobTests
     Sub FileExistTellsWhetherTheFileIsThere()
         Assert.True(FileExist("disk.img"))
         Assert.False(FileExist("none.img"))
+        Assert.False(FileExist("no/none.img"))
     End Sub
 
     <Fact>
