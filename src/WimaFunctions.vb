@@ -37,7 +37,7 @@ Module WimaFunctions
 
 
 
-        Wimadll.DeleteIma((ImaPtr))
+        Wimadll.DeleteIma(ImaPtr)
         WriteImageToFloppy = Resultat
     End Function
 
@@ -77,7 +77,7 @@ Module WimaFunctions
         If ImageLabel = "" Then
             ImageLabel = "NO LABEL"
         End If
-        Wimadll.SetLabel((ImaPtr), ImageLabel)
+        Wimadll.SetLabel(ImaPtr, ImageLabel)
 
         ' The delegate must stay referenced for as long as native code may call it.
         Dim WimaProgressFunc As New Wimadll.WimCB(AddressOf WimaCallBackProc)
@@ -97,7 +97,7 @@ Module WimaFunctions
         End If
 
         ' The native image is freed on both the success and failure paths.
-        Wimadll.DeleteIma((ImaPtr))
+        Wimadll.DeleteIma(ImaPtr)
     End Function
 
     Public Function FileExist(ByRef File As String) As Boolean
