@@ -116,7 +116,6 @@ Module WimaFunctions
 
         On Error GoTo 0
 
-        If FileExist Then FileExist = True
         Exit Function
 
 ErrHandler:
